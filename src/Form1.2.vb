@@ -489,22 +489,22 @@ Partial Public Class Form1
             If Comando = ModConstantes.COMANDO.LECTURA Then '-----------------------------------------------------------------
                 If SubComando = 0 Then 'lectura inicial ------------------------------------------------
                     'Primera trama LECTURA desde dir 0 longitud 98. (consulta general)
-                    TramaAEnviar = ModGeneral.MontarTrama_LecturaGeneral(ModConstantes.COMANDO.LECTURA, 0, 0, 98)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 0, 0, 98)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
                     'Segunda trama LECTURA desde dir 0x96 a la 0x9A. (consulta de MATRICULA)
-                    TramaAEnviar = ModGeneral.MontarTrama_LecturaGeneral(ModConstantes.COMANDO.LECTURA, 0, 150, 5)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 0, 150, 5)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
                 ElseIf SubComando = 1 Then 'Lectura log -------------------------------------------------
                     Dim ContDir As Integer = 0
                     'se hace una primera consulta antes de empezar con el bucle de recogida
-                    TramaAEnviar = ModGeneral.MontarTrama_LecturaGeneral(ModConstantes.COMANDO.LECTURA, 1, &HFE, 2)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 1, &HFE, 2)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
                     'comienzo de log bucle
                     For ContDir = &H100 To &H10FF Step &H80
-                        TramaAEnviar = ModGeneral.MontarTrama_LecturaGeneral(ModConstantes.COMANDO.LECTURA, 1, ContDir, &H80)
+                        TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 1, ContDir, &H80)
                         ArrayTramas.Add(ArrayCopy(TramaAEnviar))
                     Next
 

@@ -782,4 +782,31 @@ COM_Ocupado:
         Borrar_ZonaLog_Baliza()
     End Sub
 
+    'Pone a cero el indice del log y reinicia la baliza
+    Private Sub Borrar_ZonaLog_Baliza()
+
+        Try
+            If MsgBox("Are you sure?", vbQuestion Or vbYesNo, Nothing) = MsgBoxResult.No Then
+                HabilitarControles(True)
+                Me.Cursor = Cursors.Default
+                Exit Sub
+            End If
+
+            Me.Cursor = Cursors.WaitCursor
+            HabilitarControles(False)
+            If Montar_y_EnviarTrama(COMANDO.REINICIO, 2) Then
+
+                MsgBox("Log deleted successfully.", MsgBoxStyle.Information, Nothing)
+            End If
+            HabilitarControles(True)
+            DesconectarCom()
+            Me.Cursor = Cursors.Default
+        Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            HabilitarControles(True)
+            MsgBox("Delete log error: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
+            DesconectarCom()
+        End Try
+    End Sub
+
 End Class

@@ -11,6 +11,15 @@ Partial Public Class Form1
     ''' </summary>
     Public mvarDatosRecibidosCOM() As Byte
     Public mvarActivoDataReceived As Boolean
+    'Modo de trabajo: MSM con el argumento de arranque MSM
+    Public mvarModoUsuario As MODO_USUARIO = MODO_USUARIO.USUARIO
+    Public mvarBalizaLeida As Boolean
+    'Separador decimal de la cultura actual, y el otro de "." y ","
+    Public mvarSimboloDecimalBueno As Char = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
+    Public mvarSimboloDecimalMalo As Char = If(mvarSimboloDecimalBueno = ".", ",", ".")
+    'Nombres de las alarmas del log por codigo (0-4 llevan tension)
+    Public mvarListaAlarmas() As String = {"Battery alarm ON", "Battery alarm OFF", "Solar panel security OFF", "Solar panel security ON",
+                                           "Power on", "Extension 1", "Extension 2", "Extension 3", "GPS"}
 
 
 #Disable Warning IDE1006 ' Estilos de nombres

@@ -1,0 +1,7 @@
+#!/usr/bin/env bash
+# Compila el programa y las pruebas, y las ejecuta en Mono bajo Xvfb.
+set -euo pipefail
+cd "$(dirname "$0")"
+dotnet build Tests.vbproj -nologo -v q
+runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+xvfb-run -a mono "$runner" bin/Debug/net48/Tests.dll -parallel none
