@@ -197,7 +197,7 @@ Partial Public Class Form1
 
             'reseleccionamos el que había seleccionado
             If cmbListaPuertos.FindStringExact(mvarComText) > -1 Then
-                cmbListaPuertos.SelectedText = mvarComText
+                cmbListaPuertos.SelectedIndex = cmbListaPuertos.FindStringExact(mvarComText)
             End If
 
         Catch ex As Exception

@@ -148,4 +148,60 @@ Partial Public Class Form1
     ''' </summary>
     Private Declare Sub ReleaseCapture Lib "user32.DLL" ()
     Private Declare Sub SendMessage Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer)
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            'modo MSM con el argumento de arranque MSM
+            If My.Application.CommandLineArgs.Contains("MSM") Then
+                mvarModoUsuario = MODO_USUARIO.MSM
+            End If
+
+            'puertos del equipo y el ultimo elegido
+            RellenarComboComs()
+            If cmbListaPuertos.Items.Contains(My.Settings.PuertoConexion) Then
+                cmbListaPuertos.SelectedItem = My.Settings.PuertoConexion
+            End If
+
+            Inicializar_Controles()
+
+            lblTitulo.Text = My.Application.Info.Title
+            lblVersion.Text = "Version " & My.Application.Info.Version.ToString
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
+        End Try
+    End Sub
+
+    'Barra de titulo --------------------
+    Private Sub BtnCerrar_Click(sender As Object, e As EventArgs) Handles btnCerrar.Click
+        Me.Close()
+    End Sub
+
+    Private Sub BtnMinimizar_Click(sender As Object, e As EventArgs) Handles btnMinimizar.Click
+        Me.WindowState = FormWindowState.Minimized
+    End Sub
+
+    Private Sub BtnMaximizar_Click(sender As Object, e As EventArgs) Handles btnMaximizar.Click
+        If Me.WindowState = FormWindowState.Maximized Then
+            Me.WindowState = FormWindowState.Normal
+        Else
+            Me.WindowState = FormWindowState.Maximized
+        End If
+    End Sub
+
+    'Arrastra la ventana sin borde (user32 solo existe en Windows)
+    Private Sub PnlTitulo_MouseDown(sender As Object, e As MouseEventArgs) Handles pnlTitulo.MouseDown
+        Try
+            ReleaseCapture()
+            SendMessage(Me.Handle, &H112, &HF012, 0)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    'La lista es mas estrecha que los nombres: el tipo elegido se ve entero en el ToolTip
+    Private Sub CmbTypeShip_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTypeShip.SelectedIndexChanged
+        Try
+            ToolTip1.SetToolTip(cmbTypeShip, cmbTypeShip.Text)
+        Catch ex As Exception
+        End Try
+    End Sub
 End Class

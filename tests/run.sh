@@ -4,4 +4,4 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Tests.vbproj -nologo -v q
 runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-xvfb-run -a mono "$runner" bin/Debug/net48/Tests.dll -parallel none
+xvfb-run -a bash -c "openbox & sleep 1; mono $runner bin/Debug/net48/Tests.dll -parallel none"
