@@ -178,6 +178,44 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    Private Sub btnEscribirFichero_Click(sender As Object, e As EventArgs) Handles btnEscribirFichero.Click
+
+        Try
+            Dim sfdFicheroEscritura As New SaveFileDialog
+            With sfdFicheroEscritura
+                .Filter = "Conf file (*.svmcnf)|*.svmcnf|All files (*.*)|*.*"
+                .RestoreDirectory = True
+            End With
+
+            'cancelar no escribe nada ni muestra mensaje
+            If sfdFicheroEscritura.ShowDialog() = DialogResult.OK Then
+                'una linea Llave@#@Valor por cada llave que lee btnLeerFichero_Click, en el mismo orden
+                Dim Lineas As New List(Of String)
+                For Each Ctrl As Control In {txtName, cmbTypeShip, nudDimBow, nudDimStern, nudDimPort, nudDimStarboard, txtCallSign,
+                                             cmbExt_Func1, cmbExt_State1, nudExt_Temp1, cmbExt_Func2, cmbExt_State2, nudExt_Temp2,
+                                             cmbExt_Func3, cmbExt_State3, nudExt_Temp3, txtMMSI, txtVendorID, nudUnitModelCode,
+                                             nudSerialNumber, nudPowerBatOFF, nudPowerBatON, nudPowerPanelOFF, nudPowerPanelON,
+                                             nudGPS_MinSat, nudGPS_MinCalidad, nudGPS_MinUpdateDate, nudClsB_ComState, nudClsB_CSUnit,
+                                             nudClsB_DisplayFlag, nudClsB_DSCFlag, nudClsB_BandFlag, nudClsB_Msg22Flag, nudClsB_RaimFlag,
+                                             nudClsB_AsignedModeFlag, nudClsB_ComStateSelFlag}
+                    If TypeOf Ctrl Is ComboBox Then
+                        Lineas.Add(Ctrl.Name & "@#@" & CType(Ctrl, ComboBox).SelectedIndex)
+                    ElseIf TypeOf Ctrl Is NumericUpDown Then
+                        Lineas.Add(Ctrl.Name & "@#@" & CType(Ctrl, NumericUpDown).Value)
+                    Else
+                        Lineas.Add(Ctrl.Name & "@#@" & Ctrl.Text)
+                    End If
+                Next
+
+                System.IO.File.WriteAllText(sfdFicheroEscritura.FileName, Join(Lineas.ToArray, vbCrLf))
+                MsgBox("Process done correctly.", MsgBoxStyle.Information)
+            End If
+
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
+        End Try
+    End Sub
+
     Public Sub RellenarComboComs()
 
         Try
