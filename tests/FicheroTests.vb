@@ -55,12 +55,16 @@ Public Class FicheroTests
             mLForm.btnEscribirFichero.PerformClick()
             Assert.Equal(36, File.ReadAllText(mvarRuta).Split({vbCrLf}, StringSplitOptions.None).Length)
 
+            Dim Vaciar_y_Cargar = Sub()
+                                      For Each mLCtrl In mLValores.Keys
+                                          Poner(mLCtrl, If(TypeOf mLCtrl Is TextBox, "", 0))
+                                      Next
+                                      mLDialogos.Ficheros.Enqueue(mvarRuta)
+                                      mLForm.btnLeerFichero.PerformClick()
+                                  End Sub
+
             ' en modo MSM vuelven todos
-            For Each mLCtrl In mLValores.Keys
-                Poner(mLCtrl, If(TypeOf mLCtrl Is TextBox, "", 0))
-            Next
-            mLDialogos.Ficheros.Enqueue(mvarRuta)
-            mLForm.btnLeerFichero.PerformClick()
+            Vaciar_y_Cargar()
             For Each mLPar In mLValores
                 Assert.Equal(mLPar.Value, Leer(mLPar.Key))
             Next
@@ -68,11 +72,7 @@ Public Class FicheroTests
             ' en modo USUARIO los campos solo de MSM conservan su valor
             mLForm.mvarModoUsuario = MODO_USUARIO.USUARIO
             Dim mLSoloMSM = mLValores.Keys.SkipWhile(Function(c) c IsNot mLForm.txtVendorID).ToList()
-            For Each mLCtrl In mLValores.Keys
-                Poner(mLCtrl, If(TypeOf mLCtrl Is TextBox, "", 0))
-            Next
-            mLDialogos.Ficheros.Enqueue(mvarRuta)
-            mLForm.btnLeerFichero.PerformClick()
+            Vaciar_y_Cargar()
             For Each mLPar In mLValores
                 Assert.Equal(If(mLSoloMSM.Contains(mLPar.Key), If(TypeOf mLPar.Key Is TextBox, "", 0D), mLPar.Value), Leer(mLPar.Key))
             Next
