@@ -18,7 +18,8 @@ Public Class Cable
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        mvarSocat.Kill()
+        'con TERM socat quita los enlaces
+        Process.Start("kill", mvarSocat.Id.ToString()).WaitForExit()
         mvarSocat.WaitForExit()
     End Sub
 

@@ -6,7 +6,7 @@ Public Class FicheroTests
     Private ReadOnly mvarRuta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".svmcnf")
 
     'Un valor por campo, distinto del que deja Inicializar_Controles
-    Private Shared Function Valores(f As Form1) As Dictionary(Of Control, Object)
+    Friend Shared Function Valores(f As Form1) As Dictionary(Of Control, Object)
         Return New Dictionary(Of Control, Object) From {
             {f.txtName, "SEA STAR"}, {f.cmbTypeShip, 12}, {f.nudDimBow, 300D}, {f.nudDimStern, 20D}, {f.nudDimPort, 5D},
             {f.nudDimStarboard, 6D}, {f.txtCallSign, "EA1234"}, {f.cmbExt_Func1, 1}, {f.cmbExt_State1, 1},
