@@ -117,6 +117,60 @@ Public Class DispositivoTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Escribir_SeDetieneSinLecturaSinDatosOConNo()
+        Arrancar_Baliza()
+        Dim mLAntes() As Byte = File.ReadAllBytes(mvarImagen)
+        Using mLDialogos As New Dialogos, mLForm As Form1 = Ventana()
+            For Each mLPar In FicheroTests.Valores(mLForm)
+                FicheroTests.Poner(mLPar.Key, mLPar.Value)
+            Next
+            ' en modo USUARIO hay que leer antes la baliza
+            mLForm.btnEscribirDispositivo.PerformClick()
+            ' en MSM falta un dato obligatorio
+            mLForm.mvarModoUsuario = MODO_USUARIO.MSM
+            mLForm.txtName.Text = " "
+            mLForm.btnEscribirDispositivo.PerformClick()
+            ' el usuario no confirma
+            mLForm.txtName.Text = "SEA STAR"
+            mLDialogos.RespuestaSiNo = DialogResult.No
+            mLForm.btnEscribirDispositivo.PerformClick()
+
+            Assert.Equal({"You must read the beacon before editing.", "The parameter is missing: Name",
+                          "All the configuration will be written to the device. Continue?"}, mLDialogos.Mensajes)
+            Assert.Equal(mLAntes, File.ReadAllBytes(mvarImagen))
+            Assert.True(mLForm.btnLeerDispositivo.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Leer_ValoresFueraDeRangoSeLimitan()
+        Dim mLImagen() As Byte = Imagen_Con_Log()
+        Array.Clear(mLImagen, 0, 98)
+        mLImagen(0) = 100   ' tipo de barco sin entrada en la lista
+        mLImagen(5) = 100   ' babor, maximo 63
+        Arrancar_Baliza(mLImagen)
+        Using mLDialogos As New Dialogos, mLForm As Form1 = Ventana()
+            mLForm.btnLeerDispositivo.PerformClick()
+
+            Assert.Equal(0, mLForm.cmbTypeShip.SelectedIndex)
+            Assert.Equal(63D, mLForm.nudDimPort.Value)
+            Assert.Equal(2, mLDialogos.Mensajes.Count)
+            Assert.StartsWith("The index cannot be higher than the maximum allowed.", mLDialogos.Mensajes(0))
+            Assert.StartsWith("Dimension to Port: Value out of range: 100", mLDialogos.Mensajes(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Leer_SinRespuestaDeLaBaliza_TimeOut()
+        Using mLDialogos As New Dialogos, mLForm As Form1 = Ventana()
+            mLForm.btnLeerDispositivo.PerformClick()
+
+            Assert.Equal({"TimeOut", "Process finished with errors."}, mLDialogos.Mensajes)
+            Assert.False(mLForm.comActivo.IsOpen)
+        End Using
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         mvarBaliza?.Dispose()
         mvarCable.Dispose()
