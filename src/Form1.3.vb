@@ -19,9 +19,9 @@ Partial Public Class Form1
         Try
             Dim mLTramasEscritura As New List(Of Byte())
             Dim mLCabecera() As Byte = New Byte(3) {}
-            ' The base frame holds 62 bytes. The fields up to and including the MMSI use 50 of
-            ' them, before the POS_RESULTADO gap.
-            Dim mLTrama_EscrituraDispositivo() As Byte = New Byte(62 - 1) {}
+            ' The base frame holds 60 bytes: the fields up to and including the MMSI use 50 of
+            ' them, then the POS_RESULTADO gap, so the MSM fields from byte 60 are left untouched.
+            Dim mLTrama_EscrituraDispositivo() As Byte = New Byte(60 - 1) {}
 
             Dim mLPosicion As Integer = 0
 
@@ -167,8 +167,8 @@ Partial Public Class Form1
 
             mLPosicion += POS_RESULTADO
 
-            ' These fields are only sent in MSM user mode. The frame then grows from 62 to 99
-            ' bytes. In other modes the 62-byte frame keeps zeros after the MMSI.
+            ' These fields are only sent in MSM user mode. The frame then grows from 60 to 99
+            ' bytes. In other modes the 60-byte frame keeps zeros after the MMSI.
             If mvarModoUsuario = MODO_USUARIO.MSM Then
 
                 'Redimensionar la matriz 
@@ -722,7 +722,7 @@ Partial Public Class Form1
                 ' bytes.
                 lblNsDestellador.Text = (mLTramaGeneral(mLPosicion) * 65536 + mLTramaGeneral(mLPosicion + 1) * 256 + mLTramaGeneral(mLPosicion + 2)).ToString & " - "
 
-                mLPosicion += 2
+                mLPosicion += 3
 
                 lblNsDestellador.Text += mLTramaGeneral(mLPosicion).ToString & "/"
 

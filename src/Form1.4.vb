@@ -319,6 +319,7 @@ COM_Ocupado:
                 Me.Cursor = Cursors.Default
                 HabilitarControles(True)
                 DesconectarCom()
+                MsgBox(ex.Message, MsgBoxStyle.Critical)
             End Try
 
 

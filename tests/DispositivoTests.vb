@@ -48,7 +48,10 @@ Public Class DispositivoTests
 
     <Fact>
     Public Sub Escribir_EnModoMSM_y_LeerEnVentanaNueva()
-        Arrancar_Baliza()
+        ' numero del destellador: 24 bits y dos bytes sueltos
+        Dim mLImagen() As Byte = Imagen_Con_Log()
+        Array.Copy(New Byte() {1, 2, 3, 7, 9}, 0, mLImagen, 150, 5)
+        Arrancar_Baliza(mLImagen)
         Using mLDialogos As New Dialogos, mLEscrita As Form1 = Ventana(MODO_USUARIO.MSM)
             Dim mLValores As Dictionary(Of Control, Object) = FicheroTests.Valores(mLEscrita)
             For Each mLPar In mLValores
@@ -59,10 +62,14 @@ Public Class DispositivoTests
 
             Using mLLeida As Form1 = Ventana()
                 mLLeida.btnLeerDispositivo.PerformClick()
+                ' en modo USUARIO se reescribe lo leido sin tocar los campos MSM
+                mLLeida.btnEscribirDispositivo.PerformClick()
+                mLLeida.btnLeerDispositivo.PerformClick()
                 For Each mLCtrl In mLValores.Keys
                     Assert.Equal(FicheroTests.Leer(mLCtrl), FicheroTests.Leer(mLLeida.Controls.Find(mLCtrl.Name, True)(0)))
                 Next
-                Assert.Equal(2, mLDialogos.Mensajes.Count)
+                Assert.Equal("66051 - 7/9", mLLeida.lblNsDestellador.Text)
+                Assert.Equal(4, mLDialogos.Mensajes.Count)
             End Using
         End Using
     End Sub
