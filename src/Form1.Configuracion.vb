@@ -1,10 +1,8 @@
-Imports SolvoVia.ModConex.ModoConexion
 Imports SolvoVia.ModConstantes
 Imports System.Threading
 Imports System.IO.Ports
 Imports System.Text
 Imports System.Collections.Generic
-Imports SolvoVia.Form1
 
 
 Partial Public Class Form1

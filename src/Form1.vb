@@ -22,10 +22,6 @@ Partial Public Class Form1
                                            "Power on", "Extension 1", "Extension 2", "Extension 3", "GPS"}
 
 
-#Disable Warning IDE1006 ' Estilos de nombres
-#Enable Warning IDE1006 ' Estilos de nombres
-#Disable Warning IDE1006 ' Estilos de nombres
-#Enable Warning IDE1006 ' Estilos de nombres
     Friend WithEvents cmbListaPuertos As ComboBox
     Friend WithEvents Panel1 As Panel
     Friend WithEvents Label21 As Label
