@@ -16,7 +16,6 @@ Partial Public Class Form1
     Public Function MontarTramaEscrituraDispositivo() As List(Of Byte())
         Try
             Dim mLTramasEscritura As New List(Of Byte())
-            Dim mLCabecera() As Byte = New Byte(3) {}
             ' The base frame holds 60 bytes: the fields up to and including the MMSI use 50 of
             ' them, then the POS_RESULTADO gap, so the MSM fields from byte 60 are left untouched.
             Dim mLTrama_EscrituraDispositivo() As Byte = New Byte(60 - 1) {}

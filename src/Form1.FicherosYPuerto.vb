@@ -14,8 +14,7 @@ Partial Public Class Form1
             Dim Cadena As String = ""
             Dim Lineas As String() = New String() {}
             Dim Palabras As String() = New String() {}
-            Dim mvarIDCampo As String = ""
-            Dim mvarValor As String = ""
+            Dim mLValor As String = ""
 
             Dim opfFicheroLectura As New OpenFileDialog
             With opfFicheroLectura
@@ -40,128 +39,128 @@ Partial Public Class Form1
                     Palabras = Split(Lineas(Cont), "@#@")
                     'tratar las llaves conocidas:
                     If Palabras.Length = 2 Then
-                        ' mvarValor keeps the value of the last line that split into two parts,
+                        ' mLValor keeps the value of the last line that split into two parts,
                         ' and that alone decides the confirmation message. An unknown key or one
                         ' blocked by the mode still shows it, while a last value of "" hides it
                         ' even if fields were loaded.
-                        mvarValor = Palabras(1)
+                        mLValor = Palabras(1)
                         Select Case Palabras(0)
 
                             Case txtName.Name
-                                txtName.Text = mvarValor
+                                txtName.Text = mLValor
                             Case cmbTypeShip.Name
                                 ' The text value is converted implicitly. A non-numeric value, or
                                 ' an index or Value outside the control's range, throws. The Catch
                                 ' below then stops the loop, so fields set by earlier lines stay
                                 ' and later lines are not read.
-                                cmbTypeShip.SelectedIndex = mvarValor
+                                cmbTypeShip.SelectedIndex = mLValor
                             Case nudDimBow.Name
-                                nudDimBow.Value = mvarValor
+                                nudDimBow.Value = mLValor
                             Case nudDimStern.Name
-                                nudDimStern.Value = mvarValor
+                                nudDimStern.Value = mLValor
                             Case nudDimPort.Name
-                                nudDimPort.Value = mvarValor
+                                nudDimPort.Value = mLValor
                             Case nudDimStarboard.Name
-                                nudDimStarboard.Value = mvarValor
+                                nudDimStarboard.Value = mLValor
                             Case txtCallSign.Name
-                                txtCallSign.Text = mvarValor
+                                txtCallSign.Text = mLValor
                             Case cmbExt_Func1.Name
-                                cmbExt_Func1.SelectedIndex = mvarValor
+                                cmbExt_Func1.SelectedIndex = mLValor
                             Case cmbExt_State1.Name
-                                cmbExt_State1.SelectedIndex = mvarValor
+                                cmbExt_State1.SelectedIndex = mLValor
                             Case nudExt_Temp1.Name
-                                nudExt_Temp1.Value = mvarValor
+                                nudExt_Temp1.Value = mLValor
                             Case cmbExt_Func2.Name
-                                cmbExt_Func2.SelectedIndex = mvarValor
+                                cmbExt_Func2.SelectedIndex = mLValor
                             Case cmbExt_State2.Name
-                                cmbExt_State2.SelectedIndex = mvarValor
+                                cmbExt_State2.SelectedIndex = mLValor
                             Case nudExt_Temp2.Name
-                                nudExt_Temp2.Value = mvarValor
+                                nudExt_Temp2.Value = mLValor
                             Case cmbExt_Func3.Name
-                                cmbExt_Func3.SelectedIndex = mvarValor
+                                cmbExt_Func3.SelectedIndex = mLValor
                             Case cmbExt_State3.Name
-                                cmbExt_State3.SelectedIndex = mvarValor
+                                cmbExt_State3.SelectedIndex = mLValor
                             Case nudExt_Temp3.Name
-                                nudExt_Temp3.Value = mvarValor
+                                nudExt_Temp3.Value = mLValor
                             Case txtMMSI.Name
-                                txtMMSI.Text = mvarValor
+                                txtMMSI.Text = mLValor
                             Case txtVendorID.Name
                                 ' Keys from here down are applied only in MSM mode. In other modes
                                 ' they are read from the file and ignored.
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    txtVendorID.Text = mvarValor
+                                    txtVendorID.Text = mLValor
                                 End If
                             Case nudUnitModelCode.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudUnitModelCode.Value = mvarValor
+                                    nudUnitModelCode.Value = mLValor
                                 End If
                             Case nudSerialNumber.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudSerialNumber.Value = mvarValor
+                                    nudSerialNumber.Value = mLValor
                                 End If
                             Case nudPowerBatOFF.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudPowerBatOFF.Value = mvarValor
+                                    nudPowerBatOFF.Value = mLValor
                                 End If
                             Case nudPowerBatON.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudPowerBatON.Value = mvarValor
+                                    nudPowerBatON.Value = mLValor
                                 End If
                             Case nudPowerPanelOFF.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudPowerPanelOFF.Value = mvarValor
+                                    nudPowerPanelOFF.Value = mLValor
                                 End If
                             Case nudPowerPanelON.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudPowerPanelON.Value = mvarValor
+                                    nudPowerPanelON.Value = mLValor
                                 End If
                             Case nudGPS_MinSat.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudGPS_MinSat.Value = mvarValor
+                                    nudGPS_MinSat.Value = mLValor
                                 End If
                             Case nudGPS_MinCalidad.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudGPS_MinCalidad.Value = mvarValor
+                                    nudGPS_MinCalidad.Value = mLValor
                                 End If
                             Case nudGPS_MinUpdateDate.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudGPS_MinUpdateDate.Value = mvarValor
+                                    nudGPS_MinUpdateDate.Value = mLValor
                                 End If
                             Case nudClsB_ComState.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_ComState.Value = mvarValor
+                                    nudClsB_ComState.Value = mLValor
                                 End If
                             Case nudClsB_CSUnit.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_CSUnit.Value = mvarValor
+                                    nudClsB_CSUnit.Value = mLValor
                                 End If
                             Case nudClsB_DisplayFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_DisplayFlag.Value = mvarValor
+                                    nudClsB_DisplayFlag.Value = mLValor
                                 End If
                             Case nudClsB_DSCFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_DSCFlag.Value = mvarValor
+                                    nudClsB_DSCFlag.Value = mLValor
                                 End If
                             Case nudClsB_BandFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_BandFlag.Value = mvarValor
+                                    nudClsB_BandFlag.Value = mLValor
                                 End If
                             Case nudClsB_Msg22Flag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_Msg22Flag.Value = mvarValor
+                                    nudClsB_Msg22Flag.Value = mLValor
                                 End If
                             Case nudClsB_RaimFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_RaimFlag.Value = mvarValor
+                                    nudClsB_RaimFlag.Value = mLValor
                                 End If
                             Case nudClsB_AsignedModeFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_AsignedModeFlag.Value = mvarValor
+                                    nudClsB_AsignedModeFlag.Value = mLValor
                                 End If
                             Case nudClsB_ComStateSelFlag.Name
                                 If mvarModoUsuario = MODO_USUARIO.MSM Then
-                                    nudClsB_ComStateSelFlag.Value = mvarValor
+                                    nudClsB_ComStateSelFlag.Value = mLValor
                                 End If
                         End Select
                     End If
@@ -169,7 +168,7 @@ Partial Public Class Form1
             End If
 
             'mensaje de confirmacion:
-            If mvarValor <> "" Then
+            If mLValor <> "" Then
                 MsgBox("Process done correctly.", MsgBoxStyle.Information)
             End If
 
@@ -221,7 +220,7 @@ Partial Public Class Form1
         Try
 
             Dim listaPuertos As New List(Of String)
-            Dim mvarComText As String = cmbListaPuertos.Text
+            Dim mLComText As String = cmbListaPuertos.Text
 
             ' Clearing the items drops the current selection, so the text is saved first to
             ' reselect it.
@@ -234,8 +233,8 @@ Partial Public Class Form1
             Next
 
             'reseleccionamos el que había seleccionado
-            If cmbListaPuertos.FindStringExact(mvarComText) > -1 Then
-                cmbListaPuertos.SelectedIndex = cmbListaPuertos.FindStringExact(mvarComText)
+            If cmbListaPuertos.FindStringExact(mLComText) > -1 Then
+                cmbListaPuertos.SelectedIndex = cmbListaPuertos.FindStringExact(mLComText)
             End If
 
         Catch ex As Exception
@@ -424,38 +423,38 @@ Partial Public Class Form1
     ''' </summary>
     Private Function RevisionPreviaDeDatos()
         Try
-            Dim mvarMSGTotal As String = "The parameter is missing: "
+            Dim mLMSGTotal As String = "The parameter is missing: "
 
             If Trim(txtName.Text) = "" Then
-                mvarMSGTotal += "Name"
-                MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                mLMSGTotal += "Name"
+                MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                 Return False
             End If
 
             If cmbTypeShip.Text = "" Then
-                mvarMSGTotal += "Type ship"
-                MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                mLMSGTotal += "Type ship"
+                MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                 Return False
             End If
 
             If Trim(txtCallSign.Text) = "" Then
-                mvarMSGTotal += "Call sign"
-                MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                mLMSGTotal += "Call sign"
+                MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                 Return False
             End If
 
             ' A zero in any one of the four dimensions rejects the data.
             If nudDimBow.Value = 0 Or nudDimPort.Value = 0 Or nudDimStarboard.Value = 0 Or nudDimStern.Value = 0 Then
-                mvarMSGTotal += "Dimension"
-                MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                mLMSGTotal += "Dimension"
+                MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                 Return False
             End If
 
             ' The MMSI must be at least 9 characters and pass IsNumeric. No upper length is
             ' checked.
             If Trim(txtMMSI.Text) = "" Or txtMMSI.Text.Length < 9 Or Not IsNumeric(txtMMSI.Text) Then
-                mvarMSGTotal += "MMSI"
-                MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                mLMSGTotal += "MMSI"
+                MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                 Return False
             End If
 
@@ -463,20 +462,20 @@ Partial Public Class Form1
             ' gate that applies when loading them from a file.
             If mvarModoUsuario = MODO_USUARIO.MSM Then
                 If Trim(txtVendorID.Text) = "" Then
-                    mvarMSGTotal += "Vendor ID"
-                    MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                    mLMSGTotal += "Vendor ID"
+                    MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                     Return False
                 End If
 
                 If nudUnitModelCode.Value = 0 Then
-                    mvarMSGTotal += "Unit model code"
-                    MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                    mLMSGTotal += "Unit model code"
+                    MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                     Return False
                 End If
 
                 If nudSerialNumber.Value = 0 Then
-                    mvarMSGTotal += "Serial number"
-                    MsgBox(mvarMSGTotal, MsgBoxStyle.Exclamation)
+                    mLMSGTotal += "Serial number"
+                    MsgBox(mLMSGTotal, MsgBoxStyle.Exclamation)
                     Return False
                 End If
             End If
@@ -594,7 +593,7 @@ Partial Public Class Form1
             lblPorcentaje.Text = ""
 
             'activamos el modo PC
-            Dim mvarEstabaActivado As Boolean = Test_Activar_Modo_PC()
+            Dim mLEstabaActivado As Boolean = Test_Activar_Modo_PC()
 
             'Envío de cada trama y espera de respuesta --------------------------------------------------------------------------------------
             For Cont = 0 To ArrayTramas.Count - 1
@@ -642,7 +641,7 @@ Partial Public Class Form1
             Next Cont
 
             'desactivamos modo PC:
-            Call Desactivar_Modo_PC(mvarEstabaActivado)
+            Call Desactivar_Modo_PC(mLEstabaActivado)
 
             'desconexion serie
             Call DesconectarCom()
