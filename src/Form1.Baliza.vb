@@ -300,7 +300,7 @@ COM_Ocupado:
                 If SubcomandoIn = SUBCOMANDO_LECTURA.CONFIGURACION Then
                     Inicializar_Controles()
                 End If
-                If Montar_y_EnviarTrama(0, SubcomandoIn) Then
+                If Montar_y_EnviarTrama(COMANDO.LECTURA, SubcomandoIn) Then
                     Mi_Sleep(1000)
                     Me.Cursor = Cursors.WaitCursor
                     Me.Refresh()
@@ -433,7 +433,7 @@ COM_Ocupado:
                 lblInfoModoTest.Text = "PC OFF (ERROR)"
                 lblInfoModoTest.Refresh()
                 Return False
-            ElseIf resultado(POS_RESULTADO) = 1 Then
+            ElseIf resultado(POS_RESULTADO) = RESPUESTA_OK Then
                 lblInfoModoTest.Text = "PC OFF (OK)"
                 lblInfoModoTest.Refresh()
                 Return True
@@ -518,7 +518,7 @@ COM_Ocupado:
 
             Me.Cursor = Cursors.WaitCursor
             HabilitarControles(False)
-            If Montar_y_EnviarTrama_BorradoMemoria(1) Then
+            If Montar_y_EnviarTrama_BorradoMemoria(COMANDO.ESCRITURA) Then
 
                 MsgBox("Memory cleared successfully.", MsgBoxStyle.Information, Nothing)
             End If
@@ -611,7 +611,7 @@ COM_Ocupado:
             Next
 
 
-            memset_array = MontarTrama_EscrituraGeneral(1, 0, memset_array, 0)
+            memset_array = MontarTrama_EscrituraGeneral(COMANDO.ESCRITURA, 0, memset_array, 0)
             lst.Add(ArrayCopy(memset_array))
 
             Return lst

@@ -353,7 +353,7 @@ Partial Public Class Form1
 
             End If
 
-            mLTrama_EscrituraDispositivo = MontarTrama_EscrituraGeneral(1, 0, mLTrama_EscrituraDispositivo, 0)
+            mLTrama_EscrituraDispositivo = MontarTrama_EscrituraGeneral(COMANDO.ESCRITURA, 0, mLTrama_EscrituraDispositivo, 0)
             mLTramasEscritura.Add(ArrayCopy(mLTrama_EscrituraDispositivo))
 
             MontarTramaEscrituraDispositivo = mLTramasEscritura
@@ -432,19 +432,19 @@ Partial Public Class Form1
             Dim mComando As Byte = TramaIn(5)
             Dim mSubComando As Byte = TramaIn(6)
 
-            If TramaIn(POS_RESULTADO) = 1 Then
+            If TramaIn(POS_RESULTADO) = RESPUESTA_OK Then
 
                 Select Case mComando
 
-                    Case 0
+                    Case COMANDO.LECTURA
                         ' Only subcommands 0 and 1 of command 0 carry data for the form. Other
                         ' subcommands fall through to the True below.
-                        If mSubComando <= 1 Then
+                        If mSubComando <= SUBCOMANDO_LECTURA.LOG Then
                             Return Rellenar_Controles_Formulario(TramaIn)
                         End If
 
                     ' Replies to command 1 are accepted without further parsing.
-                    Case 1
+                    Case COMANDO.ESCRITURA
                         Return True
 
                 End Select

@@ -524,24 +524,24 @@ Partial Public Class Form1
 
 
             If Comando = ModConstantes.COMANDO.LECTURA Then '-----------------------------------------------------------------
-                If SubComando = 0 Then 'lectura inicial ------------------------------------------------
+                If SubComando = SUBCOMANDO_LECTURA.CONFIGURACION Then 'lectura inicial ------------------------------------------------
                     'Primera trama LECTURA desde dir 0 longitud 98. (consulta general)
-                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 0, 0, 98)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, SUBCOMANDO_LECTURA.CONFIGURACION, 0, 98)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
                     'Segunda trama LECTURA desde dir 0x96 a la 0x9A. (consulta de MATRICULA)
-                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 0, 150, 5)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, SUBCOMANDO_LECTURA.CONFIGURACION, 150, 5)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
-                ElseIf SubComando = 1 Then 'Lectura log -------------------------------------------------
+                ElseIf SubComando = SUBCOMANDO_LECTURA.LOG Then 'Lectura log -------------------------------------------------
                     Dim ContDir As Integer = 0
                     'se hace una primera consulta antes de empezar con el bucle de recogida
-                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 1, &HFE, 2)
+                    TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, SUBCOMANDO_LECTURA.LOG, &HFE, 2)
                     ArrayTramas.Add(ArrayCopy(TramaAEnviar))
 
                     'comienzo de log bucle
                     For ContDir = &H100 To &H10FF Step &H80
-                        TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, 1, ContDir, &H80)
+                        TramaAEnviar = MontarTrama_SolicitudGeneral(ModConstantes.COMANDO.LECTURA, SUBCOMANDO_LECTURA.LOG, ContDir, &H80)
                         ArrayTramas.Add(ArrayCopy(TramaAEnviar))
                     Next
 
@@ -612,7 +612,7 @@ Partial Public Class Form1
                         ContTramasEnviadasCorrectamente += 1
                         ' Progress is shown only for the log read. For the other commands the
                         ' label stays empty after being cleared above.
-                        If SubComando = 1 Then
+                        If SubComando = SUBCOMANDO_LECTURA.LOG Then
                             If Cont = ArrayTramas.Count - 1 Then
                                 lblPorcentaje.Text = "100%OK"
                             Else
@@ -626,14 +626,14 @@ Partial Public Class Form1
                         ' The first frame that fails ends the sequence, and the remaining frames
                         ' are not sent.
                         Call DesconectarCom()
-                        If SubComando = 1 Then
+                        If SubComando = SUBCOMANDO_LECTURA.LOG Then
                             lblPorcentaje.Text = "ERROR(" & Cont + 1 & ")"
                         End If
                         Return False
                     End If
                 Else
                     Call DesconectarCom()
-                    If SubComando = 1 Then
+                    If SubComando = SUBCOMANDO_LECTURA.LOG Then
                         lblPorcentaje.Text = "ERROR (" & Cont + 1 & ")"
                     End If
                     Return False
@@ -655,7 +655,7 @@ Partial Public Class Form1
 
         Catch ex As Exception
             Call Desactivar_Modo_PC(True)
-            If SubComando = 1 Then
+            If SubComando = SUBCOMANDO_LECTURA.LOG Then
                 lblPorcentaje.Text = "ERROR!"
             End If
             Call DesconectarCom()

@@ -67,15 +67,15 @@ Public Class Baliza
         If Not VerificarCRC16(Trama) Then Return Nothing
 
         Dim mLPosicion As Integer = Trama(7) * 65536 + Trama(8) * 256 + Trama(9)
-        Dim mLLongitud As Integer = Trama(10)
+        Dim mLLongitud As Integer = Trama(Form1.POS_RESULTADO)
         Dim mLDatos() As Byte = {}
-        Dim mLResultado As Byte = 1
+        Dim mLResultado As Byte = Form1.RESPUESTA_OK
 
         Select Case Trama(5)
             Case COMANDO.LECTURA, COMANDO.ESCRITURA
                 Dim mLZona() As Byte = mvarZonas(Trama(6))
                 If mLPosicion + mLLongitud > mLZona.Length Then
-                    mLResultado = 0
+                    mLResultado = Form1.RESPUESTA_ERROR
                 ElseIf Trama(5) = COMANDO.LECTURA Then
                     mLDatos = mLZona.Skip(mLPosicion).Take(mLLongitud).ToArray()
                 Else
@@ -96,7 +96,7 @@ Public Class Baliza
         Array.Copy(Trama, mLRespuesta, 10)
         mLRespuesta(0) = 35
         mLRespuesta(4) = mLRespuesta.Length
-        mLRespuesta(10) = mLResultado
+        mLRespuesta(Form1.POS_RESULTADO) = mLResultado
         mLDatos.CopyTo(mLRespuesta, 11)
         CalcularCRC16(mLRespuesta, mLRespuesta.Length - 3, True)
         Return mLRespuesta
