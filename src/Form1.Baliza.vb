@@ -466,8 +466,7 @@ COM_Ocupado:
             Dim Trama() As Byte = MontarTrama_SolicitudGeneral(COMANDO.MODO_PC, Subcomando, 0, 0)
             Dim RespuestaValorada As String = ""
             ' A single attempt with a 1000 ms wait.
-            Dim Resultado As Byte() = EnviarTrama_EsperarRespuesta(Trama, RespuestaValorada, 1000, 1)
-            Return Resultado
+            Return EnviarTrama_EsperarRespuesta(Trama, RespuestaValorada, 1000, 1)
         Catch ex As Exception
             MsgBox("Error sending frame: " & ex.Message, MsgBoxStyle.Exclamation)
             Return Nothing
@@ -536,8 +535,7 @@ COM_Ocupado:
     Public Function Montar_y_EnviarTrama_BorradoMemoria(ByVal Comando As Integer) As Boolean
 
         Try
-            Dim LstTramas As New List(Of Byte())
-            LstTramas = MontarTrama_BorradoMemoria()
+            Dim LstTramas As List(Of Byte()) = MontarTrama_BorradoMemoria()
             If IsNothing(LstTramas) OrElse LstTramas.Count = 0 Then
                 MsgBox("An error has occurred during the phase prior to requesting information.", MsgBoxStyle.Exclamation)
                 Return False
@@ -773,7 +771,7 @@ COM_Ocupado:
             End If
 
             ' One line per record: date, alarm text and value, separated by tabs.
-            Return "" & fecha & vbTab & mvarListaAlarmas(alarma) & vbTab & valorVoltios & vbNewLine
+            Return fecha & vbTab & mvarListaAlarmas(alarma) & vbTab & valorVoltios & vbNewLine
         Catch ex As Exception
             Return ""
         End Try

@@ -676,35 +676,35 @@ Partial Public Class Form1
                     mLPosicion += 4
 
                     'ClassB CS unit
-                    nudClsB_CSUnit.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_CSUnit.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Display flag
-                    nudClsB_DisplayFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_DisplayFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB DSC Flag
-                    nudClsB_DSCFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_DSCFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Band Flag
-                    nudClsB_BandFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_BandFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Msg 22 Flag
-                    nudClsB_Msg22Flag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_Msg22Flag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Assigned mode flag
-                    nudClsB_AsignedModeFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_AsignedModeFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Raim Flag
-                    nudClsB_RaimFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_RaimFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                     'ClassB Comunication state selector Flag
-                    nudClsB_ComStateSelFlag.Value = CInt(mLTramaGeneral(mLPosicion))
+                    nudClsB_ComStateSelFlag.Value = mLTramaGeneral(mLPosicion)
                     mLPosicion += 1
 
                 Catch ex As Exception
@@ -730,7 +730,7 @@ Partial Public Class Form1
 
             ElseIf mLComService = 254 Then
                 ' The log index is 16-bit big-endian from the first two payload bytes.
-                mvarIndiceLog = CInt(mLTramaGeneral(0) * 256 + mLTramaGeneral(1))
+                mvarIndiceLog = mLTramaGeneral(0) * 256 + mLTramaGeneral(1)
                 Return True
 
             ElseIf (mLComService >= 256) And (mLComService <= 4352) Then
