@@ -1,7 +1,8 @@
 Imports System.IO
 Imports System.Threading
 
-' Los cinco trabajos con la baliza, por el cable virtual y con las sustitutas de stubs/.
+' Operaciones con la baliza (leer, escribir, borrar la memoria, leer y borrar el log), por el cable
+' virtual y con las sustitutas de stubs/.
 Public Class DispositivoTests
     Implements IDisposable
 
